@@ -154,6 +154,12 @@ Namespace C1.Web.MiviToBase
         Primary
         Secondary
         Tertiary
+        rect = Primary
+        circle = Secondary
+        poly = Tertiary
+        TotalImage = rect
+        PolyTransformRect = rect
+        PolyCoordOffset = poly
     End Enum
 
 End Namespace

@@ -184,7 +184,7 @@ Namespace C1.Web.MiviTo
         Protected Overrides Function getLabelHtmlAreas() As String()
             ' Handles generating the label html areas for the chart
             Dim labels() As String = Nothing
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             If Not chart Is Nothing Then
                 Dim cla As LabelsCollection = chart.ChartLabels.LabelsCollection
                 If cla.Count > 0 Then
@@ -221,7 +221,7 @@ Namespace C1.Web.MiviTo
         ''' </summary>
         Private ReadOnly Property is3DChart() As Boolean
             Get
-                Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+                Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
                 If Not chart Is Nothing Then
                     Dim type As Chart2DTypeEnum = chart.ChartGroups.Group0.ChartType
                     If Not type.Equals(Chart2DTypeEnum.Polar) AndAlso _
@@ -393,7 +393,7 @@ Namespace C1.Web.MiviTo
         Private Sub tfPolarsChartArea()
             Dim axisX As Axis
             Dim axisY As Axis
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             Dim grp As ChartGroup = chart.ChartGroups.Group0
             Dim theArea As Area
             theArea = Nothing
@@ -567,7 +567,7 @@ Namespace C1.Web.MiviTo
             Dim strPolyTransform As String
             Dim theArea As Area
             Dim transStr As String
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             Dim grp As ChartGroup = chart.ChartGroups.Group0
             theArea = Nothing
             axisX = Nothing
@@ -623,7 +623,7 @@ Namespace C1.Web.MiviTo
         End Sub
 
         Private Function getChartRect() As Rectangle
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             If Not chart Is Nothing Then
                 Dim plot As PlotArea = chart.ChartArea.PlotArea
                 ' A hidden or missing plot area returns Rectangle.Empty and produces no transform
@@ -650,7 +650,7 @@ Namespace C1.Web.MiviTo
         End Function
 
         Private Function getAxisRect() As Rectangle
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             If Not chart Is Nothing Then
                 Dim rect As Rectangle = Rectangle.Empty
                 Dim group As String = Me.ItemName
@@ -716,7 +716,7 @@ Namespace C1.Web.MiviTo
             Dim htmlExtraAreas() As String = Nothing
             Dim idxGrps As Integer = 0
             Dim idxAreas As Integer = 0
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             If Not chart Is Nothing Then
                 Dim numDataAreas As Integer = 0
                 Dim idxDataAreas As Integer = 0
@@ -789,7 +789,7 @@ Namespace C1.Web.MiviTo
         Protected Overrides Function getLegendItemHtmlAreas() As String()
             ' Handles generating the legend html areas for the chart
             Dim legendItems() As String = Nothing
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             If Not chart Is Nothing AndAlso chart.Legend.Visible Then
                 Dim numVisSeriesItems As Integer = 0
                 Dim legendCount As Integer = 0
@@ -1059,7 +1059,7 @@ Namespace C1.Web.MiviTo
             Dim plot As PlotArea
             Dim mapAreas As MapAreaCollection = CType(Me.OwnerChart.MapAreas, MapAreaCollection)
             Dim chartAreaMap As MapArea
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
 
             plot = chart.ChartArea.PlotArea
 
@@ -1112,7 +1112,7 @@ Namespace C1.Web.MiviTo
                                                  ByVal grp As ChartGroup) As Integer
 
             ' Each visible series gets one polygon html area made of all its points
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             Dim idxSer As Integer
             Dim maxSer As Integer
             Dim seriesList As ChartDataSeriesCollection = grp.ChartData.SeriesList
@@ -1228,7 +1228,7 @@ Namespace C1.Web.MiviTo
         ' For Area charts, this method will create html area definitions for each visible segment
         Private Function CreateBarDataAreas(ByVal htmlAreas() As String, ByVal idxAreas As Integer, ByVal grp As C1.Win.C1Chart.ChartGroup) As Integer
             ' The x/y data ranges are used to stamp out html entries
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             Dim idxSer As Integer
             Dim seriesList As ChartDataSeriesCollection = grp.ChartData.SeriesList
 
@@ -1335,7 +1335,7 @@ Namespace C1.Web.MiviTo
             ' pie slice wedge's thickness and radius to local coords, take data point       
             Dim seriesIdx As Integer
             Dim seriesList As ChartDataSeriesCollection = grp.ChartData.SeriesList
-            Dim chart As C1Chart = CType(Me.OwnerChart.InnerChart, C1Chart)
+            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             Dim v3d As View3D = chart.ChartArea.PlotArea.View3D
 
             ' Revresed the order of the drawing of the html pie areas so the pie series are

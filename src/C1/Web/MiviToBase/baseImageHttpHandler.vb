@@ -66,7 +66,7 @@ Namespace C1.Web.MiviToBase
                     Dim f As FileInfo = New FileInfo(context.Server.MapPath(key))
                     Dim s As Integer = CInt(f.Length)
                     If s > 0 Then
-                        buffer = New Byte(s) {}
+                        buffer = New Byte(s - 1) {}
                         Dim str As FileStream = f.OpenRead()
                         If str.Read(buffer, 0, s) <> s Then
                             buffer = Nothing

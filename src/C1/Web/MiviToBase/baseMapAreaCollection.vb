@@ -717,6 +717,32 @@ Namespace C1.Web.MiviToBase
             Next
         End Sub
 
+        '''-----------------------------------------------------------------------------
+        ''' <summary>
+        ''' Adds a custom area at the end; a built-in area takes the place of the one of its name.
+        ''' The page parser fills the collection from markup through Add and the indexer.
+        ''' </summary>
+        '''-----------------------------------------------------------------------------
+        Public Function Add(ByVal area As baseChartMapArea) As Integer
+            Dim old As baseChartMapArea = Nothing
+            If Not area.IsCustom Then
+                old = getByString(area.Name)
+            End If
+            If old Is Nothing Then
+                Return List.Add(area)
+            End If
+            Dim i As Integer = List.IndexOf(old)
+            List.RemoveAt(i)
+            List.Insert(i, area)
+            Return i
+        End Function
+
+        Default Public ReadOnly Property Item(ByVal index As Integer) As baseChartMapArea
+            Get
+                Return CType(List(index), baseChartMapArea)
+            End Get
+        End Property
+
         Friend Overridable Function GetAreaNames() As String()
             Return _superAreaNames
         End Function

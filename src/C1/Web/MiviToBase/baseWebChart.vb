@@ -212,6 +212,16 @@ Public MustInherit Class baseWebChart
         End Get
     End Property
 
+    ''' <summary>
+    ''' The clickable areas of the image map, written into the markup as an inner property.
+    ''' </summary>
+    <PersistenceMode(PersistenceMode.InnerProperty), DesignerSerializationVisibility(DesignerSerializationVisibility.Content)> _
+    Public ReadOnly Property MapAreas() As baseMapAreaCollection
+        Get
+            Return _mapAreas
+        End Get
+    End Property
+
     <Editor(GetType(ImageFormatEditor), GetType(UITypeEditor))> _
     Public Property ImageFormat() As System.Drawing.Imaging.ImageFormat
         Get
@@ -874,8 +884,9 @@ Public MustInherit Class baseWebChart
 
     ''' <summary>
     ''' Finds the handler mapping by reflection. It calls the non-public FindMapping method of the
-    ''' httpHandlers configuration object with verb "*" and the chart handler path. If any member is
-    ''' not found, or the mapping has another type, the handler counts as not registered.
+    ''' httpHandlers configuration object with verb "*" and the chart handler path. Where the section
+    ''' has no FindMapping (Mono), its public Handlers are searched for the handler path. If no
+    ''' mapping is found, or the mapping has another type, the handler counts as not registered.
     ''' </summary>
     Private Function IsHttpHandlerRegistered() As Boolean
         Dim handlersConfig As Object = Me.Context.GetConfig("system.web/httpHandlers")
@@ -895,6 +906,13 @@ Public MustInherit Class baseWebChart
                         End If
                     End If
                 End If
+            ElseIf TypeOf handlersConfig Is System.Web.Configuration.HttpHandlersSection Then
+                Dim handlerPath As String = ChartFileHandle.fq(Me._chartFileName, Me._chartHandlerId)
+                For Each action As System.Web.Configuration.HttpHandlerAction In CType(handlersConfig, System.Web.Configuration.HttpHandlersSection).Handlers
+                    If action.Path = handlerPath AndAlso Me.HttpHandlerType.Equals(Type.GetType(action.Type, False)) Then
+                        Return True
+                    End If
+                Next
             End If
         End If
         Return False
