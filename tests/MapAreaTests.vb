@@ -240,7 +240,7 @@ Public Class MapAreaTests
 
     <Fact>
     Public Sub CoordsConverterRoundTripsAndRejectsBadText()
-        Dim converter As New CoordsConverter()
+        Dim converter As New C1.Web.MiviToBase.CoordsConverter()
         Dim coords As Integer() = CType(converter.ConvertFrom(Nothing, Nothing, " 1, 22 ,333"), Integer())
         Assert.Equal(New Integer() {1, 22, 333}, coords)
         Assert.Equal("1,22,333", converter.ConvertTo(Nothing, Nothing, coords, GetType(String)))
