@@ -526,33 +526,6 @@ Namespace C1.Win.C1Chart
             End Set
         End Property
 
-        Public Property AutoMin() As Boolean
-            Get
-                Return AutoMinValue
-            End Get
-            Set(ByVal value As Boolean)
-                AutoMinValue = value
-            End Set
-        End Property
-
-        Public Property AutoMax() As Boolean
-            Get
-                Return AutoMaxValue
-            End Get
-            Set(ByVal value As Boolean)
-                AutoMaxValue = value
-            End Set
-        End Property
-
-        Public Property AutoMajor() As Boolean
-            Get
-                Return AutoMajorValue
-            End Get
-            Set(ByVal value As Boolean)
-                AutoMajorValue = value
-            End Set
-        End Property
-
         Public Property Reversed() As Boolean
             Get
                 Return _reversed
