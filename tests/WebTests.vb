@@ -111,6 +111,16 @@ Public Class WebTests
     End Sub
 
     <Fact>
+    Public Sub ACacheEntryUnderOneKeyIsReplacedWhenTheChartChanges()
+        ' The cache priority is NotRemovable, which Mono's Cache.Insert cannot replace in place.
+        GetPage("ManualCache400.aspx")
+        GetPage("ManualCache500.aspx")
+        Dim bytes As Byte() = GetImage("MiviToImage.aspx?CacheID=__Page_Chart1", "image/png")
+        Assert.True(IsPng(bytes))
+        Assert.Equal(500, (CInt(bytes(18)) << 8) Or bytes(19))
+    End Sub
+
+    <Fact>
     Public Sub AspPageRenderPointsAtTheResponsePageAndRefusesFileTransfer()
         Dim src As String = ImageSrc(GetPage("AspPage.aspx"))
         Assert.Matches("^MiviToImage\.aspx\?SessionID=[0-9a-f]{32}&Delete=T$", src)

@@ -663,6 +663,9 @@ Public MustInherit Class baseWebChart
                 ' Cache.Insert rejects an absolute expiration combined with a nonzero sliding
                 ' expiration. AbsoluteExpiration must therefore stay NoAbsoluteExpiration unless
                 ' SlidingExpiration is zero.
+                ' Mono's Cache.Insert cannot replace a NotRemovable entry: remove the old ones first.
+                Page.Cache.Remove(hashId)
+                Page.Cache.Remove(bytesId)
                 Page.Cache.Insert(hashId, fileName, Nothing, AbsoluteExpiration, SlidingExpiration, _cachePriority, Nothing)
                 Page.Cache.Insert(bytesId, data, Nothing, AbsoluteExpiration, SlidingExpiration, _cachePriority, Nothing)
             Else
