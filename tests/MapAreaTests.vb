@@ -147,6 +147,9 @@ Public Class MapAreaTests
         Next
         ' The first wedge spans a quarter of the pie, the second three quarters.
         Assert.Equal(90, Math.Abs(grp.DataIndexToRect(0, 0).Height))
+        ' Depth without elevation leaves the wedges round.
+        chart.ChartArea.PlotArea.View3D.Depth = 10
+        Assert.Equal(tags, AreaTags(Render(chart)))
     End Sub
 
     <Fact>
@@ -171,6 +174,10 @@ Public Class MapAreaTests
         Assert.Contains("," & x0 & "," & y0 & """", quads(0))
         ' The ChartArea area itself stays built-in after the bands are written.
         Assert.False(Areas(chart).GetByName("ChartArea").IsCustom)
+        ' A visible series without points adds no segment.
+        Dim withEmpty As MiviTo = NewChart(Chart2DTypeEnum.Area, New Double() {1, 4, 2}, New Double() {})
+        Areas(withEmpty).GetByName("ChartData").Tooltip = "#TEXT"
+        Assert.Equal(2, AreaTags(Render(withEmpty)).Count(Function(t) t.Contains("TITLE=""S0""")))
     End Sub
 
     <Fact>
@@ -244,6 +251,8 @@ Public Class MapAreaTests
         Dim coords As Integer() = CType(converter.ConvertFrom(Nothing, Nothing, " 1, 22 ,333"), Integer())
         Assert.Equal(New Integer() {1, 22, 333}, coords)
         Assert.Equal("1,22,333", converter.ConvertTo(Nothing, Nothing, coords, GetType(String)))
+        ' A new custom area has no coordinates yet.
+        Assert.Equal("", converter.ConvertTo(Nothing, Nothing, New MapArea().Coords, GetType(String)))
         Assert.Throws(Of FormatException)(Function() converter.ConvertFrom(Nothing, Nothing, "1,,2"))
     End Sub
 

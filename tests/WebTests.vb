@@ -75,6 +75,8 @@ Public Class WebTests
         System.IO.File.SetLastWriteTime(file, DateTime.Now.AddMinutes(-1))
         GetPage("FileTransfer.aspx")
         Assert.True(IsPng(System.IO.File.ReadAllBytes(file)))
+        ' A file outside the temp folder is not served.
+        Assert.Empty(_client.GetAsync("MiviToImage.aspx?FileID=web.config").Result.Content.ReadAsByteArrayAsync().Result)
     End Sub
 
     <Fact>
@@ -101,6 +103,8 @@ Public Class WebTests
         Dim bytes As Byte() = GetImage("Binary.aspx", "image/jpeg")
         Assert.Equal(&HFF, bytes(0))
         Assert.Equal(&HD8, bytes(1))
+        ' The markup after the control is not appended: the JPEG end marker comes last.
+        Assert.Equal(New Byte() {&HFF, &HD9}, bytes.Skip(bytes.Length - 2).ToArray())
     End Sub
 
     <Fact>

@@ -896,8 +896,8 @@ Namespace C1.Web.MiviTo
                     For groupArraySize = 0 To seriesList.Count - 1
                         If isVisSeries(seriesList(groupArraySize)) Then
                             ' An area series of n points has n - 1 segments between neighbours; 5
-                            ' points give 4 areas.
-                            numDataAreas += seriesList(groupArraySize).Length - 1
+                            ' points give 4 areas, and a series without points none.
+                            numDataAreas += Math.Max(seriesList(groupArraySize).Length - 1, 0)
                         End If
                     Next groupArraySize
                 Case Else
@@ -1363,8 +1363,8 @@ Namespace C1.Web.MiviTo
                             Dim rx As Integer = ChartHelpers.RoundAbs(Math.Sqrt((r.X - cx) * (r.X - cx) + (r.Y - cy) * (r.Y - cy)))
                             Dim ry As Integer = rx
 
-                            ' Factor in the elevation if the chart has a 3d depth
-                            If v3d.Depth <> 0 Then
+                            ' Factor in the elevation if the chart has a 3d depth and an elevation
+                            If v3d.Depth <> 0 AndAlso v3d.Elevation <> 0 Then
                                 ' Elevation flattens the pie vertically by sin(elevation). At 30
                                 ' degrees factor = 2, and with offsets -80,-60 magy = sqrt(6400 +
                                 ' 4*3600) ≈ 144.2, giving rx ≈ 144 and ry ≈ 72.

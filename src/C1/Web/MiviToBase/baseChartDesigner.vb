@@ -311,6 +311,10 @@ Namespace C1.Web.MiviToBase
         End Sub
 
         Protected Sub cleanup()
+            ' Without an id no temp image was saved, and an empty pattern would match every file.
+            If _id = String.Empty Then
+                Return
+            End If
             Dim temp As String = System.IO.Path.GetTempPath()
             Dim info As New System.IO.DirectoryInfo(temp)
             Dim i As System.IO.FileInfo

@@ -65,7 +65,8 @@ Namespace C1.Web.MiviToBase
                 Try
                     Dim f As FileInfo = New FileInfo(context.Server.MapPath(key))
                     Dim s As Integer = CInt(f.Length)
-                    If s > 0 Then
+                    ' Only images in a chart's temp folder are served or deleted.
+                    If s > 0 AndAlso f.Directory.Name + "/" = baseWebChart._tempFolder Then
                         buffer = New Byte(s - 1) {}
                         Dim str As FileStream = f.OpenRead()
                         If str.Read(buffer, 0, s) <> s Then

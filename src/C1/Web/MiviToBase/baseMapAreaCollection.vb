@@ -330,9 +330,10 @@ Namespace C1.Web.MiviToBase
         Public Overrides Function ConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object, ByVal destinationType As System.Type) As Object
             If destinationType Is GetType(String) Then
                 ' Values are joined with commas and no spaces, the inverse of ConvertFrom; an
-                ' empty array gives an empty string.
+                ' empty array or none gives an empty string.
                 Dim source As Integer() = CType(value, Integer())
                 Dim res As String = String.Empty
+                If source Is Nothing Then Return res
                 Dim i As Integer
                 For i = 0 To source.Length - 1
                     If i = 0 Then

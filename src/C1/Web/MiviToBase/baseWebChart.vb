@@ -122,7 +122,7 @@ Public MustInherit Class baseWebChart
     Friend _cachePriority As CacheItemPriority = CacheItemPriority.NotRemovable
 
     ' Temporary files folder
-    Private _tempFolder As String = "MiviToTemp/"
+    Friend Shared ReadOnly _tempFolder As String = "MiviToTemp/"
     ' Chart Image ID
     Friend _chartKeyPrefix As String = String.Empty
     ' Chart Image unique ID
@@ -522,8 +522,8 @@ Public MustInherit Class baseWebChart
         ' With no Width or Height, or in the designer, no image is produced and the img tag keeps
         ' whatever ImageUrl it has.
         If (Not Width.IsEmpty AndAlso Not Height.IsEmpty AndAlso Not inDesigner) Then
-            ' Binary write replaces the whole response with the image bytes and returns before any
-            ' tag or map is written.
+            ' Binary write replaces the whole response with the image bytes and ends it before any
+            ' tag, map or later markup is written.
             If IsBinaryWriteRender Then
                 Page.Response.Clear()
 
@@ -533,6 +533,7 @@ Public MustInherit Class baseWebChart
 
                 Page.Response.BinaryWrite(GetImageData())
                 Page.Response.Flush()
+                Page.Response.End()
                 Return
             End If
             ' Generate an ID for the image
@@ -802,7 +803,9 @@ Public MustInherit Class baseWebChart
 
         Dim bytes As Byte()
         bytes = Nothing
-        ImageSaver.es(RenderImage(), bytes, _imageFormat, _imageQuality)
+        Using chartImage As System.Drawing.Image = RenderImage()
+            ImageSaver.es(chartImage, bytes, _imageFormat, _imageQuality)
+        End Using
 
         Return bytes
     End Function
@@ -856,6 +859,7 @@ Public MustInherit Class baseWebChart
             ' starts at (80, 76).
             target.FillRectangle(bg, ((area.Width - textSize.Width) / 2), ((area.Height - textSize.Height) / 2), textSize.Width, textSize.Height)
             target.DrawString(text, textFont, fg, New PointF(CSng(area.Width / 2), CSng(area.Height / 2)), textFormat)
+            textFormat.Dispose()
 
         Finally
             If Not fg Is Nothing Then
@@ -872,11 +876,13 @@ Public MustInherit Class baseWebChart
 
     Friend Sub SaveImageToFile(ByVal path As String)
         'create temp file
-        If _imageFormat.Equals(System.Drawing.Imaging.ImageFormat.Jpeg) Then
-            ImageSaver.et(RenderImage(), path, _imageQuality)
-        Else
-            RenderImage().Save(path, _imageFormat)
-        End If
+        Using chartImage As System.Drawing.Image = RenderImage()
+            If _imageFormat.Equals(System.Drawing.Imaging.ImageFormat.Jpeg) Then
+                ImageSaver.et(chartImage, path, _imageQuality)
+            Else
+                chartImage.Save(path, _imageFormat)
+            End If
+        End Using
     End Sub
 
     Protected Overridable ReadOnly Property HttpHandlerType() As Type
