@@ -842,6 +842,7 @@ Public MustInherit Class baseWebChart
         Dim textFont As Font = Nothing
         Dim bg As Brush = Nothing
         Dim fg As Brush = Nothing
+        Dim textFormat As StringFormat = Nothing
 
         Try
             textFont = New Font("Arial", 10)
@@ -850,7 +851,7 @@ Public MustInherit Class baseWebChart
             fg = New SolidBrush(Color.FromArgb(128, Color.Black))
             bg = New SolidBrush(Color.FromArgb(128, Color.White))
 
-            Dim textFormat As StringFormat = New StringFormat()
+            textFormat = New StringFormat()
             textFormat.Alignment = StringAlignment.Center
             textFormat.LineAlignment = StringAlignment.Center
 
@@ -859,7 +860,6 @@ Public MustInherit Class baseWebChart
             ' starts at (80, 76).
             target.FillRectangle(bg, ((area.Width - textSize.Width) / 2), ((area.Height - textSize.Height) / 2), textSize.Width, textSize.Height)
             target.DrawString(text, textFont, fg, New PointF(CSng(area.Width / 2), CSng(area.Height / 2)), textFormat)
-            textFormat.Dispose()
 
         Finally
             If Not fg Is Nothing Then
@@ -870,6 +870,9 @@ Public MustInherit Class baseWebChart
             End If
             If Not textFont Is Nothing Then
                 textFont.Dispose()
+            End If
+            If Not textFormat Is Nothing Then
+                textFormat.Dispose()
             End If
         End Try
     End Sub
