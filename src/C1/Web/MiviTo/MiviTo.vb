@@ -64,7 +64,9 @@ Namespace C1.Web.MiviTo
 
         Protected Overrides Function GetImageBytes(ByVal imgfmt As System.Drawing.Imaging.ImageFormat, ByVal sz As Size) As Byte()
             Dim bytes As Byte() = Nothing
-            ImageSaver.es(GetImage(imgfmt, sz), bytes, imgfmt, _imageQuality)
+            Using chartImage As System.Drawing.Image = GetImage(imgfmt, sz)
+                ImageSaver.es(chartImage, bytes, imgfmt, _imageQuality)
+            End Using
             Return bytes
         End Function
 
