@@ -2,7 +2,7 @@ Imports System.Drawing.Imaging
 Imports System.IO
 
 ' The control itself, without a page: image format and quality, the watermark, the Paint event,
-' view state and chart state (jobs 10 to 12, 17, 18), and the area collection editor (job 21).
+' view state and chart state, and the area collection editor.
 Public Class ControlTests
 
     Private Class StateChart

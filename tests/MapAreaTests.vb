@@ -1,4 +1,4 @@
-' Map areas (jobs 13 to 16) through a MiviTo control and MapAreas.RenderToString: no page needed.
+' Map areas through a MiviTo control and MapAreas.RenderToString: no page needed.
 Public Class MapAreaTests
 
     Friend Shared Function NewChart(ByVal type As Chart2DTypeEnum, ByVal ParamArray series As Double()()) As MiviTo

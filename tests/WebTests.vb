@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Http
 
-' The render and transfer methods (jobs 1 to 9, 17 to 19) against tests/site, served for real.
+' The render and transfer methods against tests/site, served for real.
 Public Class WebTests
     Implements IClassFixture(Of SiteFixture)
 
