@@ -161,11 +161,11 @@ Namespace C1.Web.MiviTo
         Property [Shape]() As AreaShapeEnum
             Get
                 ' The cast carries only the numeric value, so each AreaShapeEnum member must have
-                ' the same number as the LookupMode member it stands for in Shape2.
-                Return CType(Me.Shape2, AreaShapeEnum)
+                ' the same number as the LookupMode member it stands for in AreaShape.
+                Return CType(Me.AreaShape, AreaShapeEnum)
             End Get
             Set(ByVal value As AreaShapeEnum)
-                Me.Shape2 = CType(value, LookupMode)
+                Me.AreaShape = CType(value, LookupMode)
             End Set
         End Property
 
@@ -219,7 +219,7 @@ Namespace C1.Web.MiviTo
         ''' <summary>
         ''' True only when group 0 is Polar or Radar; the type of group 1 is not checked.
         ''' </summary>
-        Private ReadOnly Property is3DChart() As Boolean
+        Private ReadOnly Property isPolarOrRadarChart() As Boolean
             Get
                 Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
                 If Not chart Is Nothing Then
@@ -635,7 +635,7 @@ Namespace C1.Web.MiviTo
                     Me.ScriptText = Nothing
                     ' ScriptText was just cleared, so the transform functions below are built
                     ' fresh on every read of ChartRect instead of being appended again.
-                    If is3DChart Then
+                    If isPolarOrRadarChart Then
                         Me.ShapeKind = LookupMode.PolyTransformRect
                         rect = chart.ChartArea.AxisX.GetAxisRect()
                         tfPolarsChartArea()
@@ -656,7 +656,7 @@ Namespace C1.Web.MiviTo
                 Dim group As String = Me.ItemName
                 Select Case group
                     Case "AxisX"
-                        If is3DChart Then
+                        If isPolarOrRadarChart Then
                             Me.ShapeKind = LookupMode.PolyTransformRect
                             Dim plot As PlotArea = chart.ChartArea.PlotArea
                             Dim pRect As Rectangle = New Rectangle(plot.Location, plot.Size)
@@ -668,11 +668,11 @@ Namespace C1.Web.MiviTo
                     Case "AxisY"
                         ' On polar and radar charts the Y axes have no map rectangle, so
                         ' Rectangle.Empty is returned.
-                        If Not is3DChart Then
+                        If Not isPolarOrRadarChart Then
                             rect = chart.ChartArea.AxisY.GetAxisRect()
                         End If
                     Case "AxisY2"
-                        If Not is3DChart Then
+                        If Not isPolarOrRadarChart Then
                             rect = chart.ChartArea.AxisY2.GetAxisRect()
                         End If
                 End Select
@@ -700,7 +700,7 @@ Namespace C1.Web.MiviTo
             End Get
         End Property
 
-        Private Function is3dBarChart(ByVal chart As C1Chart) As Boolean
+        Private Function is3dView(ByVal chart As C1Chart) As Boolean
             Dim v3d As View3D = chart.ChartArea.PlotArea.View3D
             Dim useDepth As Boolean = Not v3d.Depth = 0
             Dim usesRotElev As Integer = If(v3d.Rotation = 0 AndAlso v3d.Elevation = 0, 0, 1)
@@ -725,7 +725,7 @@ Namespace C1.Web.MiviTo
                 ' Scan the chartgroups and count the required number of data html areas
                 For idxGrps = 0 To chart.ChartGroups.Count - 1
                     numDataAreas += GetDataAreasPerChartGroup(chart.ChartGroups(idxGrps))
-                    If ValidChartForAxes(chart.ChartGroups(idxGrps)) Then hasArea = True
+                    If IsAreaChart(chart.ChartGroups(idxGrps)) Then hasArea = True
                 Next
 
                 ' Reserve html areas for the 4 regions around the plot area
@@ -764,14 +764,14 @@ Namespace C1.Web.MiviTo
                             ' cached 3D polygon; both were counted for these types.
                             idxDataAreas = Create3DTransformedDataAreas(htmlAreas, idxDataAreas, grp)
                         Case Chart2DTypeEnum.Area
-                            idxDataAreas = CreateBarDataAreas(htmlAreas, idxDataAreas, grp)
+                            idxDataAreas = CreateAreaDataAreas(htmlAreas, idxDataAreas, grp)
                         Case Chart2DTypeEnum.Bar
                             idxDataAreas = CreateCoordinatesBasedDataAreas(htmlAreas, idxDataAreas, grp)
                             idxDataAreas = Create3DTransformedDataAreas(htmlAreas, idxDataAreas, grp)
                         Case Chart2DTypeEnum.XYPlot
                             ' XY plots use the 3D polygons only when the group is 3D and the view
                             ' has depth plus rotation or elevation.
-                            If grp.Use3D AndAlso is3dBarChart(chart) Then
+                            If grp.Use3D AndAlso is3dView(chart) Then
                                 idxDataAreas = Create3DTransformedDataAreas(htmlAreas, idxDataAreas, grp)
                             Else
                                 idxDataAreas = CreateCoordinatesBasedDataAreas(htmlAreas, idxDataAreas, grp)
@@ -852,7 +852,7 @@ Namespace C1.Web.MiviTo
         ' Finds the number of data areas required for a given chart group based
         ' upon the chart type
         Private Function GetDataAreasPerChartGroup(ByVal grp As ChartGroup) As Integer
-            Dim groupArraySize As Integer
+            Dim idxSer As Integer
             Dim numDataAreas As Integer
             Dim seriesList As ChartDataSeriesCollection = grp.ChartData.SeriesList
 
@@ -880,32 +880,32 @@ Namespace C1.Web.MiviTo
 
             Select Case grp.ChartType
                 Case Chart2DTypeEnum.Radar
-                    For groupArraySize = 0 To seriesList.Count - 1
-                        If isVisSeries(seriesList(groupArraySize)) Then
+                    For idxSer = 0 To seriesList.Count - 1
+                        If isVisSeries(seriesList(idxSer)) Then
                             ' A filled radar series is one polygon, so it needs one slot however
                             ' many points it has.
                             If grp.Radar.Filled Then
                                 'returns :number of visible series in the group
                                 numDataAreas += 1
                             Else
-                                numDataAreas += seriesList(groupArraySize).Length
+                                numDataAreas += seriesList(idxSer).Length
                             End If
                         End If
-                    Next groupArraySize
+                    Next idxSer
                 Case Chart2DTypeEnum.Area
-                    For groupArraySize = 0 To seriesList.Count - 1
-                        If isVisSeries(seriesList(groupArraySize)) Then
+                    For idxSer = 0 To seriesList.Count - 1
+                        If isVisSeries(seriesList(idxSer)) Then
                             ' An area series of n points has n - 1 segments between neighbours; 5
                             ' points give 4 areas, and a series without points none.
-                            numDataAreas += Math.Max(seriesList(groupArraySize).Length - 1, 0)
+                            numDataAreas += Math.Max(seriesList(idxSer).Length - 1, 0)
                         End If
-                    Next groupArraySize
+                    Next idxSer
                 Case Else
-                    For groupArraySize = 0 To seriesList.Count - 1
-                        If isVisSeries(seriesList(groupArraySize)) Then
-                            numDataAreas += seriesList(groupArraySize).Length
+                    For idxSer = 0 To seriesList.Count - 1
+                        If isVisSeries(seriesList(idxSer)) Then
+                            numDataAreas += seriesList(idxSer).Length
                         End If
-                    Next groupArraySize
+                    Next idxSer
             End Select
 
             Return numDataAreas
@@ -1049,7 +1049,7 @@ Namespace C1.Web.MiviTo
         End Function
 
         ' Returns true if the chart group is an area chart
-        Private Function ValidChartForAxes(ByVal grp As C1.Win.C1Chart.ChartGroup) As Boolean
+        Private Function IsAreaChart(ByVal grp As C1.Win.C1Chart.ChartGroup) As Boolean
             Return grp.ChartType = Chart2DTypeEnum.Area
         End Function
 
@@ -1114,7 +1114,7 @@ Namespace C1.Web.MiviTo
             ' Each visible series gets one polygon html area made of all its points
             Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             Dim idxSer As Integer
-            Dim maxSer As Integer
+            Dim pointCount As Integer
             Dim seriesList As ChartDataSeriesCollection = grp.ChartData.SeriesList
 
             PrepareSingleCoordConversionProperty()
@@ -1131,13 +1131,13 @@ Namespace C1.Web.MiviTo
                     Try
                         ' For Radar Charts, we find and create an htmlarea for the Radar Chart
                         Dim PointValues() As DataPoint = getPointValues(grp, idxSer)
-                        maxSer = PointValues.Length            ' same as pointcount
+                        pointCount = PointValues.Length
 
                         ' Alternating x,y pairs: 5 points give 10 integers. A series whose points
                         ' are all holes gives an empty array.
-                        ReDim imgAttributes(maxSer * 2 - 1)
+                        ReDim imgAttributes(pointCount * 2 - 1)
                         Dim idxVal As Integer
-                        For idxVal = 0 To maxSer - 1
+                        For idxVal = 0 To pointCount - 1
                             grp.DataCoordToCoord( _
                                 PointValues(idxVal).DataX, _
                                 PointValues(idxVal).DataY, _
@@ -1226,7 +1226,7 @@ Namespace C1.Web.MiviTo
 
 
         ' For Area charts, this method will create html area definitions for each visible segment
-        Private Function CreateBarDataAreas(ByVal htmlAreas() As String, ByVal idxAreas As Integer, ByVal grp As C1.Win.C1Chart.ChartGroup) As Integer
+        Private Function CreateAreaDataAreas(ByVal htmlAreas() As String, ByVal idxAreas As Integer, ByVal grp As C1.Win.C1Chart.ChartGroup) As Integer
             ' The x/y data ranges are used to stamp out html entries
             Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             Dim idxSer As Integer

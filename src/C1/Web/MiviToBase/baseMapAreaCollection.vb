@@ -358,7 +358,7 @@ Namespace C1.Web.MiviToBase
 
         ''' <summary>
         ''' Set through OwnerChart when the area is inserted into a baseMapAreaCollection; once set,
-        ''' IsCustom no longer changes, and Name and Shape2 change only for custom areas.
+        ''' IsCustom no longer changes, and Name and AreaShape change only for custom areas.
         ''' </summary>
         Private m_chart As baseWebChart = Nothing
 
@@ -416,7 +416,7 @@ Namespace C1.Web.MiviToBase
         ''' Gets or sets area shape.
         ''' </summary>
         '''-----------------------------------------------------------------------------
-        Friend Property Shape2() As LookupMode
+        Friend Property AreaShape() As LookupMode
             Get
                 Return ShapeKind
             End Get
@@ -596,7 +596,7 @@ Namespace C1.Web.MiviToBase
                     Return getLegendItemHtmlAreas()
                 Case Else
                     Dim res(0) As String
-                    ' Built-in single areas are always written as rectangles, whatever Shape2
+                    ' Built-in single areas are always written as rectangles, whatever AreaShape
                     ' holds.
                     If Not IsCustom Then ShapeKind = LookupMode.rect
                     res(0) = getHtmlArea()
@@ -638,7 +638,7 @@ Namespace C1.Web.MiviToBase
             Dim mapArea As baseChartMapArea = CType(value, baseChartMapArea)
             If Not mapArea Is Nothing Then
                 ' Attaching the owner is what locks IsCustom and, for built-in areas, Name and
-                ' Shape2.
+                ' AreaShape.
                 mapArea.OwnerChart = Chart
             End If
             MyBase.OnInsert(index, value)
