@@ -291,7 +291,7 @@ Namespace C1.Web.MiviTo
             ' "G_CoordToDataCoord(x,y)" this emits "function Chart1_G_CoordToDataCoord(x,y)", then
             ' the body in braces.
             Me.ScriptText = _
-                Me.ScriptText & "function " & CType(Me.OwnerChart, System.Web.UI.Control).ID & "_" & TransformName & vbLf & _
+                Me.ScriptText & "function " & Me.OwnerChart.ID & "_" & TransformName & vbLf & _
                 "{" & vbLf & _
                 TransformDefinition & _
                 "}" & vbLf
@@ -653,14 +653,12 @@ Namespace C1.Web.MiviTo
             Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             If Not chart Is Nothing Then
                 Dim rect As Rectangle = Rectangle.Empty
-                Dim group As String = Me.ItemName
-                Select Case group
+                Select Case Me.ItemName
                     Case "AxisX"
                         If isPolarOrRadarChart Then
                             Me.ShapeKind = LookupMode.PolyTransformRect
                             Dim plot As PlotArea = chart.ChartArea.PlotArea
-                            Dim pRect As Rectangle = New Rectangle(plot.Location, plot.Size)
-                            rect = pRect
+                            rect = New Rectangle(plot.Location, plot.Size)
                         Else
                             Me.ShapeKind = LookupMode.TotalImage
                             rect = chart.ChartArea.AxisX.GetAxisRect()
@@ -688,8 +686,7 @@ Namespace C1.Web.MiviTo
         ''' </summary>
         Protected Overrides ReadOnly Property ChartRect() As Rectangle
             Get
-                Dim group As String = Me.ItemName
-                Select Case group
+                Select Case Me.ItemName
                     Case "PlotArea"
                         Return getChartRect()
                     Case "AxisX", "AxisY", "AxisY2"
@@ -1076,7 +1073,7 @@ Namespace C1.Web.MiviTo
             ' Top band. With a 500x300 image and a 400x200 plot at (60,40), this is 0,0,500,40.
             imgAttributes(0) = 0
             imgAttributes(1) = 0
-            imgAttributes(2) = CInt(CType(Me.OwnerChart, System.Web.UI.WebControls.WebControl).Width.Value)
+            imgAttributes(2) = CInt(Me.OwnerChart.Width.Value)
             imgAttributes(3) = plot.Location.Y
             htmlAreas(0) = chartAreaMap.getHtmlArea() ' get html area: x1,y1,x2,y2
 
@@ -1084,21 +1081,21 @@ Namespace C1.Web.MiviTo
             imgAttributes(0) = 0
             imgAttributes(1) = 0
             imgAttributes(2) = plot.Location.X
-            imgAttributes(3) = CInt(CType(Me.OwnerChart, System.Web.UI.WebControls.WebControl).Height.Value)
+            imgAttributes(3) = CInt(Me.OwnerChart.Height.Value)
             htmlAreas(1) = chartAreaMap.getHtmlArea() ' get html area: x1,y1,x2,y2
 
             ' Right band: 460,0,500,300 in the same example.
             imgAttributes(0) = plot.Location.X + plot.Size.Width
             imgAttributes(1) = 0
-            imgAttributes(2) = CInt(CType(Me.OwnerChart, System.Web.UI.WebControls.WebControl).Width.Value)
-            imgAttributes(3) = CInt(CType(Me.OwnerChart, System.Web.UI.WebControls.WebControl).Height.Value)
+            imgAttributes(2) = CInt(Me.OwnerChart.Width.Value)
+            imgAttributes(3) = CInt(Me.OwnerChart.Height.Value)
             htmlAreas(2) = chartAreaMap.getHtmlArea() ' get html area: x1,y1,x2,y2
 
             imgAttributes(0) = 0
             ' Bottom band: 0,240,500,300 in the same example. The bands overlap at the corners.
             imgAttributes(1) = plot.Location.Y + plot.Size.Height
-            imgAttributes(2) = CInt(CType(Me.OwnerChart, System.Web.UI.WebControls.WebControl).Width.Value)
-            imgAttributes(3) = CInt(CType(Me.OwnerChart, System.Web.UI.WebControls.WebControl).Height.Value)
+            imgAttributes(2) = CInt(Me.OwnerChart.Width.Value)
+            imgAttributes(3) = CInt(Me.OwnerChart.Height.Value)
             htmlAreas(3) = chartAreaMap.getHtmlArea() ' get html area: x1,y1,x2,y2
 
             chartAreaMap.CustomFlag = False
@@ -1112,7 +1109,6 @@ Namespace C1.Web.MiviTo
                                                  ByVal grp As ChartGroup) As Integer
 
             ' Each visible series gets one polygon html area made of all its points
-            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             Dim idxSer As Integer
             Dim pointCount As Integer
             Dim seriesList As ChartDataSeriesCollection = grp.ChartData.SeriesList
@@ -1228,7 +1224,6 @@ Namespace C1.Web.MiviTo
         ' For Area charts, this method will create html area definitions for each visible segment
         Private Function CreateAreaDataAreas(ByVal htmlAreas() As String, ByVal idxAreas As Integer, ByVal grp As C1.Win.C1Chart.ChartGroup) As Integer
             ' The x/y data ranges are used to stamp out html entries
-            Dim chart As C1Chart = CType(Me.OwnerChart.Chart, C1Chart)
             Dim idxSer As Integer
             Dim seriesList As ChartDataSeriesCollection = grp.ChartData.SeriesList
 
@@ -1441,8 +1436,7 @@ Namespace C1.Web.MiviTo
             Public Shared ReadOnly Property Empty() As PlotTransform
                 Get
                     ' The all-zero transform used when no valid transform can be found.
-                    Dim e As PlotTransform = New PlotTransform(0.0, 0.0, 0.0, 0.0)
-                    Return e
+                    Return New PlotTransform(0.0, 0.0, 0.0, 0.0)
                 End Get
             End Property
         End Structure

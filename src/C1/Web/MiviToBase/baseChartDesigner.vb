@@ -117,8 +117,7 @@ Namespace C1.Web.MiviToBase
                 ' The chart image is written to a temp file and ImageUrl pointed at it before
                 ' rendering, so the designer shows the current chart.
                 saveFile()
-                Dim s As String = MyBase.GetDesignTimeHtml() ' Here the renderer is called
-                Return s
+                Return MyBase.GetDesignTimeHtml() ' Here the renderer is called
             Catch
                 ' Any rendering failure shows the placeholder rather than the error HTML.
                 Return GetEmptyDesignTimeHtml()

@@ -571,8 +571,7 @@ Namespace C1.Web.MiviToBase
             ' element also stores its text under "#TEXT" in this area's TextLookup.
             If r.Visible Then
                 TextResources("#TEXT") = r.Text
-                Dim res As New Rectangle(r.Location, r.Size)
-                Return res
+                Return New Rectangle(r.Location, r.Size)
             End If
             Return Rectangle.Empty
         End Function
@@ -928,7 +927,7 @@ Namespace C1.Web.MiviToBase
             ' Both writers are closed even if rendering throws; the exception then propagates.
             Try
                 w1 = New System.IO.StringWriter
-                w = New HtmlTextWriter(CType(w1, TextWriter))
+                w = New HtmlTextWriter(w1)
                 RenderAreas(w, mapName)
                 res = w1.ToString()
             Finally

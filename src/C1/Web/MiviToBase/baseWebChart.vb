@@ -798,9 +798,6 @@ Public MustInherit Class baseWebChart
     End Function
 
     Private Function GetImageData() As Byte()
-        Dim sz As Size
-        sz = New Size(CInt(Me.Width.Value), CInt(Me.Height.Value))
-
         Dim bytes As Byte()
         bytes = Nothing
         Using chartImage As System.Drawing.Image = RenderImage()
