@@ -508,7 +508,7 @@ Namespace C1.Web.MiviTo
             absvx = axisX.UnitMajor
             theta_deg = 1.0
             If CType(grp.Radar, Circular).Degrees Then
-                theta_deg = Math.PI / 180
+                theta_deg = ChartHelpers.DegToRad
             End If
             cosSign = 1.0
             If axisX.Reversed Then
