@@ -346,10 +346,10 @@ Namespace C1.Web.MiviTo
             If Not axisX.Reversed Then
                 strCosSinSign = "-"
             End If
-            startRadians = CType(grp.Polar, Circular).GetStartRadians()
+            startRadians = grp.Polar.GetStartRadians()
             ' Only in degree mode does the script convert theta from radians, after the start
             ' angle has been removed.
-            If CType(grp.Polar, Circular).Degrees Then
+            If grp.Polar.Degrees Then
                 lineThetaDegreeToRad = "  theta *= 360.0/pi2;" & vbLf
             End If
             ' Pixels per data unit along the radius, based only on the width of the axis
@@ -491,7 +491,7 @@ Namespace C1.Web.MiviTo
 
             ' The script's start angle includes an extra pi/2 to match the same offset added to
             ' theta_rad below, so spoke 0 lands at angle 0 in the script.
-            startRadians = CType(grp.Radar, Circular).GetStartRadians() + Math.PI / 2
+            startRadians = grp.Radar.GetStartRadians() + Math.PI / 2
             ' x values scale, pi/2 is due to radar x data points have an additional pi/2
             ' to them.  They are offset
             Dim xValsLen As Integer
@@ -507,7 +507,7 @@ Namespace C1.Web.MiviTo
             radiusOffset = (axisY.Max + axisY.Min) / 2
             absvx = axisX.UnitMajor
             theta_deg = 1.0
-            If CType(grp.Radar, Circular).Degrees Then
+            If grp.Radar.Degrees Then
                 theta_deg = ChartHelpers.DegToRad
             End If
             cosSign = 1.0
@@ -516,7 +516,7 @@ Namespace C1.Web.MiviTo
             End If
             ' Angle of spoke 0, in radians when Degrees is set (theta_deg = pi/180), plus the pi/2
             ' radar offset.
-            theta_rad = CType(grp.Radar, Circular).Start * theta_deg + Math.PI / 2
+            theta_rad = grp.Radar.Start * theta_deg + Math.PI / 2
             For i As Integer = 0 To xValsLen - 1
                 vx = theta_rad + (i * absvx * theta_deg)
                 ' Image Y grows downward, hence the minus on the sine term; cosSign mirrors the
