@@ -546,10 +546,9 @@ Public MustInherit Class baseWebChart
                 End If
                 Return
             End If
-            Dim useHandler As Boolean = IsHttpHandlerRender
             ' Checking here gives a message with the web.config lines instead of a broken image
             ' link.
-            If useHandler AndAlso (Not IsHttpHandlerRegistered()) Then
+            If IsHttpHandlerRender AndAlso (Not IsHttpHandlerRegistered()) Then
                 Throw New Exception(GetHttpHandlerMissingMessage())
             End If
             MyBase.ImageUrl() = GetImageUrl()
